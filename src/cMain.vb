@@ -1571,11 +1571,11 @@ Public Class cMain
 #Region "Tools"
 
     ''' <summary>
-    ''' Returns the current maximum ID. An empty table (NULL) or any query error gives 1.
+    ''' Returns the next free ID, one above the current maximum. An empty table (NULL) or any query error gives 1.
     ''' </summary>
     Private Shared Function GetNextFreeID() As Integer
         Try
-            Dim Res = oraDB.RunQuerySkalar("SELECT MAX(ID)+0 as MAXID from DARSTELLUNG")
+            Dim Res = oraDB.RunQuerySkalar("SELECT MAX(ID)+1 as MAXID from DARSTELLUNG")
             If IsDBNull(Res) Then Return 1
 
             Return Res
