@@ -108,6 +108,7 @@ Public Class RuleTests
             Assert.Equal({"Polyline", "Circle", "Ellipse", "Spline", "Arc"}, curves.Select(Function(c) c.GetType.Name))
             Assert.Equal(2, CType(curves(0), Polyline).NumberOfVertices)
             ' The clockwise half circle from (9,5) runs above its centre to (11,5)
+            Assert.Equal(9, curves(4).StartPoint.X, 6)
             Assert.Equal(6, curves(4).GetPointAtDist(curves(4).Length / 2).Y, 6)
         End Using
     End Sub

@@ -53,7 +53,6 @@ Namespace Autodesk.AutoCAD.EditorInput
     Public Enum PromptStatus
         [Error] = -5001
         Cancel = -5002
-        None = 5000
         OK = 5100
     End Enum
 
@@ -169,24 +168,23 @@ Namespace Autodesk.AutoCAD.Colors
 
     Public Class Color
         Public ReadOnly Property ColorMethod As ColorMethod
-        Public ReadOnly Property ColorIndex As Short
         Private ReadOnly rgb As System.Drawing.Color
 
         Private Shared ReadOnly Palette As Integer() = {&HFFFFFF, &HFF0000, &HFFFF00, &HFF00, &HFFFF, &HFF, &HFF00FF, &HFFFFFF, &H808080, &HC0C0C0}
 
-        Private Sub New(method As ColorMethod, index As Short, rgb As System.Drawing.Color)
-            ColorMethod = method : ColorIndex = index : Me.rgb = rgb
+        Private Sub New(method As ColorMethod, rgb As System.Drawing.Color)
+            ColorMethod = method : Me.rgb = rgb
         End Sub
 
         Public Shared Function FromRgb(red As Byte, green As Byte, blue As Byte) As Color
-            Return New Color(ColorMethod.ByColor, -1, System.Drawing.Color.FromArgb(red, green, blue))
+            Return New Color(ColorMethod.ByColor, System.Drawing.Color.FromArgb(red, green, blue))
         End Function
 
         ''' <summary>ACI 1 to 9 with their palette colours; ByLayer (256) and ByBlock (0) show as ACI 7.</summary>
         Public Shared Function FromColorIndex(colorMethod As ColorMethod, colorIndex As Short) As Color
             Dim i = If(colorIndex >= 1 AndAlso colorIndex <= 9, colorIndex, 7)
             If colorMethod = ColorMethod.ByAci AndAlso i <> colorIndex Then Throw New ArgumentException("the stand-in knows ACI 1 to 9")
-            Return New Color(colorMethod, colorIndex, System.Drawing.Color.FromArgb(255, System.Drawing.Color.FromArgb(Palette(i))))
+            Return New Color(colorMethod, System.Drawing.Color.FromArgb(255, System.Drawing.Color.FromArgb(Palette(i))))
         End Function
 
         Public ReadOnly Property ColorValue As System.Drawing.Color

@@ -40,11 +40,6 @@ Namespace Autodesk.AutoCAD.DatabaseServices
                 Return Obj IsNot Nothing AndAlso Not Obj.IsErased
             End Get
         End Property
-        Public ReadOnly Property Handle As Handle
-            Get
-                Return Obj.Handle
-            End Get
-        End Property
     End Structure
 
     Public Class ObjectIdCollection
@@ -391,13 +386,9 @@ Namespace Autodesk.AutoCAD.DatabaseServices
 
     Public Enum LineWeight
         ByLineWeightDefault = -3
-        ByBlock = -2
         ByLayer = -1
-        LineWeight000 = 0
-        LineWeight013 = 13
         LineWeight025 = 25
         LineWeight050 = 50
-        LineWeight100 = 100
     End Enum
 
     Namespace Filters

@@ -209,17 +209,12 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         End Property
 
         ''' <summary>Throws when the segments' widths differ.</summary>
-        Public Property ConstantWidth As Double
+        Public ReadOnly Property ConstantWidth As Double
             Get
                 Dim w = Verts(0).StartWidth
                 If Verts.Any(Function(v) v.StartWidth <> w OrElse v.EndWidth <> w) Then Throw New InvalidOperationException("eNotApplicable")
                 Return w
             End Get
-            Set(value As Double)
-                For i = 0 To Verts.Count - 1
-                    Verts(i) = New Vertex With {.P = Verts(i).P, .Bulge = Verts(i).Bulge, .StartWidth = value, .EndWidth = value}
-                Next
-            End Set
         End Property
 
         Private ReadOnly Property Segments As Integer

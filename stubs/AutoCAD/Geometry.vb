@@ -11,9 +11,6 @@ Namespace Autodesk.AutoCAD.Geometry
         Public Function GetDistanceTo(p As Point2d) As Double
             Return Math.Sqrt((p.X - X) ^ 2 + (p.Y - Y) ^ 2)
         End Function
-        Public Overrides Function ToString() As String
-            Return "(" & X & "," & Y & ")"
-        End Function
     End Structure
 
     Public Structure Point3d
@@ -28,9 +25,6 @@ Namespace Autodesk.AutoCAD.Geometry
         End Function
         Public Function DistanceTo(p As Point3d) As Double
             Return Math.Sqrt((p.X - X) ^ 2 + (p.Y - Y) ^ 2 + (p.Z - Z) ^ 2)
-        End Function
-        Public Overrides Function ToString() As String
-            Return "(" & X & "," & Y & "," & Z & ")"
         End Function
     End Structure
 
@@ -100,10 +94,6 @@ Namespace Autodesk.AutoCAD.Geometry
             Dim r As New Matrix3d
             r.M(0, 3) = v.X : r.M(1, 3) = v.Y : r.M(2, 3) = v.Z
             Return r
-        End Function
-
-        Public Shared Function Scaling(factor As Double, center As Point3d) As Matrix3d
-            Return Displacement(New Vector3d(center.X, center.Y, center.Z)) * Scaling3(factor, factor, factor) * Displacement(New Vector3d(-center.X, -center.Y, -center.Z))
         End Function
 
         Friend Shared Function Scaling3(sx As Double, sy As Double, sz As Double) As Matrix3d

@@ -15,18 +15,14 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         [Default] = 0
         External = 1
         Polyline = 2
-        Derived = 4
-        Textbox = 8
         Outermost = 16
     End Enum
 
     Public Enum HatchObjectType
         HatchObject = 0
-        GradientObject = 1
     End Enum
 
     Public Enum HatchPatternType
-        UserDefined = 0
         PreDefined = 1
     End Enum
 

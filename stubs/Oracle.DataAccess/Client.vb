@@ -9,8 +9,6 @@ Imports Oracle.DataAccess.Types
 Namespace Oracle.DataAccess.Client
 
     Public Enum OracleDbType
-        [Decimal] = 107
-        Varchar2 = 126
         [Object] = 129
     End Enum
 
@@ -22,7 +20,6 @@ Namespace Oracle.DataAccess.Client
     End Class
 
     Public Class OracleConnection
-        Implements IDisposable
         Public Property ConnectionString As String
         Friend Sqlite As SqliteConnection
 
@@ -40,18 +37,8 @@ Namespace Oracle.DataAccess.Client
             Sqlite.Open()
         End Sub
 
-        Public ReadOnly Property State As ConnectionState
-            Get
-                Return If(Sqlite Is Nothing, ConnectionState.Closed, Sqlite.State)
-            End Get
-        End Property
-
         Public Sub Close()
             Sqlite?.Close()
-        End Sub
-
-        Public Sub Dispose() Implements IDisposable.Dispose
-            Close()
         End Sub
     End Class
 
