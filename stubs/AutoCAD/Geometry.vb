@@ -205,7 +205,7 @@ Namespace Autodesk.AutoCAD.Geometry
             End Get
         End Property
 
-        Public Overridable ReadOnly Property IsClosed As Boolean
+        Public ReadOnly Property IsClosed As Boolean
             Get
                 Return StartPoint.GetDistanceTo(EndPoint) < 0.000000001
             End Get

@@ -145,19 +145,13 @@ Namespace Oracle.DataAccess.Types
         End Function
 
         Friend Shared Function ToText(typeName As String, obj As IOracleCustomType, con As Client.OracleConnection) As String
-            Dim key As IntPtr
-            SyncLock pending
-                nextKey += 1 : key = New IntPtr(nextKey)
-                pending(key) = New List(Of String)
-            End SyncLock
-            Try
-                obj.FromCustomObject(con, key)
-                Return typeName & "(" & String.Join(",", pending(key)) & ")"
-            Finally
-                SyncLock pending
-                    pending.Remove(key)
-                End SyncLock
-            End Try
+            nextKey += 1
+            Dim key = New IntPtr(nextKey)
+            pending(key) = New List(Of String)
+            obj.FromCustomObject(con, key)
+            Dim text = typeName & "(" & String.Join(",", pending(key)) & ")"
+            pending.Remove(key)
+            Return text
         End Function
     End Class
 End Namespace
