@@ -381,19 +381,17 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         End Sub
     End Class
 
-    ''' <summary>Angles run counter-clockwise about the normal; a -Z normal mirrors the X axis.</summary>
-    Public Class Arc
+    ''' <summary>Arcs and ellipses: angles run counter-clockwise about the normal; a -Z normal mirrors the X axis.</summary>
+    Public MustInherit Class AngularCurve
         Inherits Curve
         Public Property Center As Point3d
-        Public Property Radius As Double
         Public Property StartAngle As Double
         Public Property EndAngle As Double
-        Private ReadOnly flip As Double
-        Public Sub New(center As Point3d, normal As Vector3d, radius As Double, startAngle As Double, endAngle As Double)
-            Me.Center = center : Me.Radius = radius : Me.StartAngle = startAngle : Me.EndAngle = endAngle
+        Protected ReadOnly flip As Double
+        Friend Sub New(center As Point3d, normal As Vector3d, startAngle As Double, endAngle As Double)
+            Me.Center = center : Me.StartAngle = startAngle : Me.EndAngle = endAngle
             flip = If(normal.Z < 0, -1, 1)
         End Sub
-        Friend Overrides ReadOnly Property DxfName As String = "ARC"
         Public Overrides ReadOnly Property StartParam As Double
             Get
                 Return StartAngle
@@ -404,6 +402,16 @@ Namespace Autodesk.AutoCAD.DatabaseServices
                 Return If(EndAngle <= StartAngle, EndAngle + 2 * Math.PI, EndAngle)
             End Get
         End Property
+    End Class
+
+    Public Class Arc
+        Inherits AngularCurve
+        Public Property Radius As Double
+        Public Sub New(center As Point3d, normal As Vector3d, radius As Double, startAngle As Double, endAngle As Double)
+            MyBase.New(center, normal, startAngle, endAngle)
+            Me.Radius = radius
+        End Sub
+        Friend Overrides ReadOnly Property DxfName As String = "ARC"
         Friend Overrides Function PointAt(t As Double) As Point3d
             Return New Point3d(Center.X + flip * Radius * Math.Cos(t), Center.Y + Radius * Math.Sin(t), Center.Z)
         End Function
@@ -414,28 +422,14 @@ Namespace Autodesk.AutoCAD.DatabaseServices
     End Class
 
     Public Class Ellipse
-        Inherits Curve
-        Public Property Center As Point3d
+        Inherits AngularCurve
         Public Property MajorAxis As Vector3d
         Public Property RadiusRatio As Double
-        Public Property StartAngle As Double
-        Public Property EndAngle As Double
-        Private ReadOnly flip As Double
         Public Sub New(center As Point3d, unitNormal As Vector3d, majorAxis As Vector3d, radiusRatio As Double, startAngle As Double, endAngle As Double)
-            Me.Center = center : Me.MajorAxis = majorAxis : Me.RadiusRatio = radiusRatio : Me.StartAngle = startAngle : Me.EndAngle = endAngle
-            flip = If(unitNormal.Z < 0, -1, 1)
+            MyBase.New(center, unitNormal, startAngle, endAngle)
+            Me.MajorAxis = majorAxis : Me.RadiusRatio = radiusRatio
         End Sub
         Friend Overrides ReadOnly Property DxfName As String = "ELLIPSE"
-        Public Overrides ReadOnly Property StartParam As Double
-            Get
-                Return StartAngle
-            End Get
-        End Property
-        Public Overrides ReadOnly Property EndParam As Double
-            Get
-                Return If(EndAngle <= StartAngle, EndAngle + 2 * Math.PI, EndAngle)
-            End Get
-        End Property
         Friend Overrides Function ClosedCore() As Boolean
             Return Math.Abs(EndParam - StartParam - 2 * Math.PI) < 0.000001
         End Function

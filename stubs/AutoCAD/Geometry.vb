@@ -255,16 +255,14 @@ Namespace Autodesk.AutoCAD.Geometry
         End Function
     End Class
 
-    ''' <summary>A circular arc; a clockwise arc runs its angles clockwise from the X axis.</summary>
-    Public Class CircularArc2d
+    ''' <summary>Circular and elliptical arcs: a centre and the angles as parameters.</summary>
+    Public MustInherit Class AngularCurve2d
         Inherits Curve2d
         Public ReadOnly Property Center As Point2d
-        Public ReadOnly Property Radius As Double
         Public ReadOnly Property StartAngle As Double
         Public ReadOnly Property EndAngle As Double
-        Public ReadOnly Property IsClockWise As Boolean
-        Public Sub New(center As Point2d, radius As Double, startAngle As Double, endAngle As Double, isClockWise As Boolean)
-            Me.Center = center : Me.Radius = radius : Me.StartAngle = startAngle : Me.EndAngle = endAngle : Me.IsClockWise = isClockWise
+        Friend Sub New(center As Point2d, startAngle As Double, endAngle As Double)
+            Me.Center = center : Me.StartAngle = startAngle : Me.EndAngle = endAngle
         End Sub
         Friend Overrides ReadOnly Property StartParam As Double
             Get
@@ -276,6 +274,17 @@ Namespace Autodesk.AutoCAD.Geometry
                 Return EndAngle
             End Get
         End Property
+    End Class
+
+    ''' <summary>A circular arc; a clockwise arc runs its angles clockwise from the X axis.</summary>
+    Public Class CircularArc2d
+        Inherits AngularCurve2d
+        Public ReadOnly Property Radius As Double
+        Public ReadOnly Property IsClockWise As Boolean
+        Public Sub New(center As Point2d, radius As Double, startAngle As Double, endAngle As Double, isClockWise As Boolean)
+            MyBase.New(center, startAngle, endAngle)
+            Me.Radius = radius : Me.IsClockWise = isClockWise
+        End Sub
         Friend Overrides Function PointAt(t As Double) As Point2d
             If IsClockWise Then t = -t
             Return New Point2d(Center.X + Radius * Math.Cos(t), Center.Y + Radius * Math.Sin(t))
@@ -287,28 +296,15 @@ Namespace Autodesk.AutoCAD.Geometry
     End Class
 
     Public Class EllipticalArc2d
-        Inherits Curve2d
-        Public ReadOnly Property Center As Point2d
+        Inherits AngularCurve2d
         Public ReadOnly Property MajorAxis As Vector2d
         Public ReadOnly Property MajorRadius As Double
         Public ReadOnly Property MinorRadius As Double
-        Public ReadOnly Property StartAngle As Double
-        Public ReadOnly Property EndAngle As Double
         ''' <param name="majorAxis">direction of the major axis (unit vector)</param>
         Public Sub New(center As Point2d, majorAxis As Vector2d, majorRadius As Double, minorRadius As Double, startAngle As Double, endAngle As Double)
-            Me.Center = center : Me.MajorAxis = majorAxis : Me.MajorRadius = majorRadius : Me.MinorRadius = minorRadius
-            Me.StartAngle = startAngle : Me.EndAngle = endAngle
+            MyBase.New(center, startAngle, endAngle)
+            Me.MajorAxis = majorAxis : Me.MajorRadius = majorRadius : Me.MinorRadius = minorRadius
         End Sub
-        Friend Overrides ReadOnly Property StartParam As Double
-            Get
-                Return StartAngle
-            End Get
-        End Property
-        Friend Overrides ReadOnly Property EndParam As Double
-            Get
-                Return EndAngle
-            End Get
-        End Property
         Friend Overrides Function PointAt(t As Double) As Point2d
             Dim c = Math.Cos(t) * MajorRadius, s = Math.Sin(t) * MinorRadius
             Return New Point2d(Center.X + c * MajorAxis.X - s * MajorAxis.Y, Center.Y + c * MajorAxis.Y + s * MajorAxis.X)
