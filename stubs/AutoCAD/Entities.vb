@@ -318,15 +318,6 @@ Namespace Autodesk.AutoCAD.DatabaseServices
 
         Friend Overrides ReadOnly Property DxfName As String = "POLYLINE"
 
-        Public Shadows Property Closed As Boolean
-            Get
-                Return isClosed
-            End Get
-            Set(value As Boolean)
-                isClosed = value
-            End Set
-        End Property
-
         Friend Overrides Function ClosedCore() As Boolean
             Return isClosed
         End Function
