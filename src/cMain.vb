@@ -1364,7 +1364,7 @@ Public Class cMain
 
             retList = retList.Trim
             If retList.EndsWith(";") Then retList = retList.Substring(0, retList.Length - 1)
-            Return retList.Split(";")
+            Return retList.Split({";"c}, StringSplitOptions.RemoveEmptyEntries)
         Else
             Return Nothing
         End If

@@ -69,7 +69,7 @@ Public Class JobTests
         Dim ids As New List(Of ObjectId)
         Using tr = db.TransactionManager.StartTransaction
             Dim ms = TORTERIOAcTools.getModelSpace(tr, db, OpenMode.ForWrite)
-            For Each x In {1, 2, 3}
+            For Each x In {1, 2, 3, 4}
                 ids.Add(SampleDrawing.Add(tr, ms, New Line(New Point3d(0, 0, 0), New Point3d(x, 0, 0))))
             Next
             tr.Commit()
@@ -82,7 +82,10 @@ Public Class JobTests
         save("A1", ids(0), False, "erste")
         save("B1", ids(1), False, "andere")
         save("A1", ids(2), True, "zweite")
-        Assert.Equal({"A1|zweite|17|MDSYS.SDO_GEOMETRY(2002,(1,2,1),(0,0,3,0))", "B1|andere|17|MDSYS.SDO_GEOMETRY(2002,(1,2,1),(0,0,2,0))"},
+        ' No column ATT_FOO: the row is written without attribute columns
+        atts = New NameValueCollection From {{"FOO", "x"}}
+        save("T-10", ids(3), False, "ohne Spalte")
+        Assert.Equal({"A1|zweite|17|MDSYS.SDO_GEOMETRY(2002,(1,2,1),(0,0,3,0))", "B1|andere|17|MDSYS.SDO_GEOMETRY(2002,(1,2,1),(0,0,2,0))", "T-10|ohne Spalte||MDSYS.SDO_GEOMETRY(2002,(1,2,1),(0,0,4,0))"},
                      Rows("SELECT INTID, KOMMENTAR, ATT_NR, GEOM FROM DARSTELLUNG ORDER BY INTID"))
     End Sub
 
