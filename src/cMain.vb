@@ -94,15 +94,13 @@ Public Class cMain
             docLock = doc.LockDocument
             myTa = doc.Database.TransactionManager.StartTransaction()
             ' Collects every entity in the drawing. The transaction only opens the selected
-            ' entities and is discarded right after, without commit.
+            ' entities and is discarded without commit once their layers are read.
             Dim ss = TORTERIOAcTools.getSelectionSet(doc.Editor, "*", True, False, "")
             Dim colSel = TORTERIOAcTools.SelectionSet_to_DBObjectCollection(ss, myTa, OpenMode.ForWrite)
             Dim _darstEnts As New List(Of TORTERIODarstElement)
             Dim cntDarst As Integer = 0
             ' From here on only each entity's Layer and ObjectId are used. Each batch reopens its
             ' entities in its own transaction in SaveElements2Oracle2.
-            myTa.Dispose()
-            myTa = Nothing
 
             Dim dwgname = System.IO.Path.GetFileNameWithoutExtension(doc.Name)
 
@@ -158,6 +156,8 @@ Public Class cMain
                         _darstEnts = New List(Of TORTERIODarstElement)
                     End If
                 Next
+                myTa.Dispose()
+                myTa = Nothing
 
                 If _darstEnts.Count > 0 Then
 
@@ -290,6 +290,7 @@ Public Class cMain
                 SaveElements2Oracle(_darstEnts, "Data Source=" & Ora_TNS & ";User Id=%USER%;Password=%PWD%", Ora_USER, Ora_Pass, isNewDb, "", dwgname, False, "")
 
             End If
+            tFProgress.Close()
 
             ' These totals are summed by SaveElements2Oracle2 and OOCSaveGeomList during this run.
             MsgBox("Elemente: " & TOT_ElementCnt & vbCrLf &
@@ -686,7 +687,7 @@ Public Class cMain
     ''' <summary>
     ''' Turns the listed ObjectIds into export elements. It leaves out elements flagged toDelete,
     ''' entities on frozen, switched-off or non-plotting layers, and invisible entities. Any
-    ''' exception returns Nothing, and the caller then saves nothing for the batch.
+    ''' exception is logged and returns Nothing, and the caller then saves nothing for the batch.
     ''' </summary>
     Private Shared Function getDarstEntsFromList(ByVal ta As Transaction, ByVal doc As Document, ByVal entList As List(Of TORTERIODarstElement), ByVal Atts2Save() As String, ByVal PolyWidth2Hatch As Boolean, ByVal Hatches2Explode As String) As List(Of TORTERIOAcadElementExp)
         Try
@@ -950,6 +951,7 @@ Public Class cMain
             Return exents
 
         Catch ex As System.Exception
+            TORTERIOMessaging.MessageAdd("Fehler beim Umwandeln der Darstellungselemente, diese Gruppe wird nicht gespeichert.", "cMain-->getDarstEntsFromList", ex, TORTERIOMessaging.MsgTypes.Exception, False, Nothing)
             Return Nothing
         End Try
 
@@ -1089,24 +1091,26 @@ Public Class cMain
                     Next
                 ElseIf TypeOf ent Is Polyline AndAlso DirectCast(ent, Polyline).HasWidth Then
                     Dim tHatch = Poly2Hatch(doc, ta, CType(ent, Polyline))
-                    _modelSpace = TORTERIOAcTools.getModelSpace(ta, doc.Database, OpenMode.ForWrite)
-                    _modelSpace.AppendEntity(tHatch)
-                    ta.AddNewlyCreatedDBObject(tHatch, True)
-                    Dim cliList = GetBoundsFromHatch(ta, doc, tHatch, IntID, layer, saveatts)
-                    Dim tlistArea = mmath.CalcArea(cliList.Item(0).pnts)
-                    If tlistArea > maxArea Then
-                        maxArea = tlistArea
-                        maxAreaPos = cliList.Item(0)
+                    If Not tHatch Is Nothing Then
+                        _modelSpace = TORTERIOAcTools.getModelSpace(ta, doc.Database, OpenMode.ForWrite)
+                        _modelSpace.AppendEntity(tHatch)
+                        ta.AddNewlyCreatedDBObject(tHatch, True)
+                        Dim cliList = GetBoundsFromHatch(ta, doc, tHatch, IntID, layer, saveatts)
+                        Dim tlistArea = mmath.CalcArea(cliList.Item(0).pnts)
+                        If tlistArea > maxArea Then
+                            maxArea = tlistArea
+                            maxAreaPos = cliList.Item(0)
 
-                    End If
-
-                    For Each entcl In cliList
-                        If entcl.pnts.Count > 3 Then
-                            entcl.ParentBlock = blk
-                            entcl.acadType = "POLYWIDTH_EXP_BLK"
-                            ents.Add(entcl)
                         End If
-                    Next
+
+                        For Each entcl In cliList
+                            If entcl.pnts.Count > 3 Then
+                                entcl.ParentBlock = blk
+                                entcl.acadType = "POLYWIDTH_EXP_BLK"
+                                ents.Add(entcl)
+                            End If
+                        Next
+                    End If
                     Dim tempPnts = TORTERIOAcadElementExp.GetPntsFromEnt(ta, ent, False, False)
                     If Not tempPnts Is Nothing AndAlso tempPnts.Count > 0 Then
                         Dim newent = New TORTERIOAcadElementExp(ent, tempPnts, Nothing, IntID, ent.Layer, saveatts, Nothing)
@@ -1115,24 +1119,26 @@ Public Class cMain
                     End If
                 ElseIf TypeOf ent Is Polyline2d AndAlso CType(ent, Polyline2d).ConstantWidth > 0 Then
                     Dim tHatch = Poly2Hatch(doc, ta, CType(ent, Polyline2d))
-                    _modelSpace = TORTERIOAcTools.getModelSpace(ta, doc.Database, OpenMode.ForWrite)
-                    _modelSpace.AppendEntity(tHatch)
-                    ta.AddNewlyCreatedDBObject(tHatch, True)
-                    Dim cliList = GetBoundsFromHatch(ta, doc, tHatch, IntID, layer, saveatts)
-                    Dim tlistArea = mmath.CalcArea(cliList.Item(0).pnts)
-                    If tlistArea > maxArea Then
-                        maxArea = tlistArea
-                        maxAreaPos = cliList.Item(0)
+                    If Not tHatch Is Nothing Then
+                        _modelSpace = TORTERIOAcTools.getModelSpace(ta, doc.Database, OpenMode.ForWrite)
+                        _modelSpace.AppendEntity(tHatch)
+                        ta.AddNewlyCreatedDBObject(tHatch, True)
+                        Dim cliList = GetBoundsFromHatch(ta, doc, tHatch, IntID, layer, saveatts)
+                        Dim tlistArea = mmath.CalcArea(cliList.Item(0).pnts)
+                        If tlistArea > maxArea Then
+                            maxArea = tlistArea
+                            maxAreaPos = cliList.Item(0)
 
-                    End If
-
-                    For Each entcl In cliList
-                        If entcl.pnts.Count > 3 Then
-                            entcl.acadType = "POLYWIDTH_EXP_BLK"
-                            entcl.ParentBlock = blk
-                            ents.Add(entcl)
                         End If
-                    Next
+
+                        For Each entcl In cliList
+                            If entcl.pnts.Count > 3 Then
+                                entcl.acadType = "POLYWIDTH_EXP_BLK"
+                                entcl.ParentBlock = blk
+                                ents.Add(entcl)
+                            End If
+                        Next
+                    End If
                     Dim tempPnts = TORTERIOAcadElementExp.GetPntsFromEnt(ta, ent, False, False)
                     If Not tempPnts Is Nothing AndAlso tempPnts.Count > 0 Then
                         Dim newent = New TORTERIOAcadElementExp(ent, tempPnts, Nothing, IntID, ent.Layer, saveatts, Nothing)

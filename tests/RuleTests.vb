@@ -47,6 +47,27 @@ Public Class RuleTests
     End Sub
 
     <Fact>
+    Public Sub A_part_that_cannot_be_converted_costs_its_outline_or_is_reported()
+        ' A wide polyline of no length in a block has no outline; the rest is saved
+        Dim db As New Database
+        Using tr = db.TransactionManager.StartTransaction
+            Dim blk = SampleDrawing.NewBlock(tr, db, "PUNKT")
+            Dim dot As New Polyline
+            dot.AddVertexAt(0, New Point2d(1, 1), 0, 1, 1)
+            dot.AddVertexAt(1, New Point2d(1, 1), 0, 1, 1)
+            SampleDrawing.Add(tr, blk, dot)
+            SampleDrawing.Add(tr, TORTERIOAcTools.getModelSpace(tr, db, OpenMode.ForWrite), New BlockReference(New Point3d(0, 0, 0), blk.ObjectId))
+            tr.Commit()
+        End Using
+        Open(db)
+        WithBoxes(Sub() Program.RunCommand(Plugin, "do"))
+        Assert.Equal({"POLYWIDTH_BLK"}, Rows("SELECT ACADTYPE FROM DARSTELLUNG"))
+        ' A hatch with no loops fails its batch, and says so
+        Open(Drawing(New Hatch, New Line(New Point3d(0, 0, 0), New Point3d(1, 0, 0))))
+        Assert.Contains("getDarstEntsFromList", Traced(Sub() WithBoxes(Sub() Program.RunCommand(Plugin, "do"))))
+    End Sub
+
+    <Fact>
     Public Sub A_data_source_without_file_and_a_failing_statement_are_reported()
         Dim noFile As TORTERIO_ODPClasses.TORTERIOOraDB = Nothing
         Assert.Contains("ORA-12154", Traced(Sub() noFile = New TORTERIO_ODPClasses.TORTERIOOraDB("NOFILE", "u", "p")))
@@ -107,6 +128,8 @@ Public Class RuleTests
             Dim curves = cHatchOutline.getHatchOutlines(tr, h).Cast(Of Curve).ToList
             Assert.Equal({"Polyline", "Circle", "Ellipse", "Spline", "Arc"}, curves.Select(Function(c) c.GetType.Name))
             Assert.Equal(2, CType(curves(0), Polyline).NumberOfVertices)
+            ' Closed: the chord back from the half circle's end to the line's start
+            Assert.Equal(40, curves(0).Length, 6)
             ' The clockwise half circle from (9,5) runs above its centre to (11,5)
             Assert.Equal(9, curves(4).StartPoint.X, 6)
             Assert.Equal(6, curves(4).GetPointAtDist(curves(4).Length / 2).Y, 6)
@@ -124,6 +147,7 @@ Public Class RuleTests
             Assert.Equal({100.0, 100.0, 4.0}, sorted.Select(Function(b) b.acadElement.Area))
             Assert.Null(sorted(0).childs)
             Assert.Equal({36.0}, sorted(1).childs.Cast(Of Curve).Select(Function(c) c.Area))
+            Assert.Equal(40, sorted(1).acadElement.Length, 6)
             Assert.Empty(cHatchOutline.SortOutlines(Nothing))
         End Using
     End Sub

@@ -52,7 +52,7 @@ Public Module cHatchOutline
 
                 tab.Commit()
             Catch ex As Exception
-
+                Trace.WriteLine("Fehler beim Erstellen der Schraffurgrenzen: " & ex.Message)
             Finally
                 ' If an exception is thrown before Commit, disposing the transaction discards
                 ' every outline appended so far.
@@ -245,10 +245,11 @@ Public Module cHatchOutline
                         For Each vertice As BulgeVertex In hatchLoop.Polyline
                             polyline.AddVertexAt(polyline.NumberOfVertices, New Point2d(vertice.Vertex.X, vertice.Vertex.Y), vertice.Bulge, 0, 0)
                         Next
+                        polyline.Closed = True
                         outlines.Add(polyline)
                     Else
                         ' If the first curve is closed, every curve becomes a separate entity.
-                        ' Otherwise one polyline is built from the start points of the curves.
+                        ' Otherwise one closed polyline is built from the start points of the curves.
                         If hatchLoop.Curves.Item(0).IsClosed Then
                             For Each curve As Curve2d In hatchLoop.Curves
                                 Try
@@ -323,6 +324,7 @@ Public Module cHatchOutline
                                 poly.AddVertexAt(counter, curve.StartPoint, 0, 0, 0)
                                 counter += 1
                             Next
+                            poly.Closed = True
                             outlines.Add(poly)
                         End If
                     End If

@@ -275,8 +275,10 @@ Namespace Autodesk.AutoCAD.DatabaseServices
             Return l
         End Function
 
-        ''' <summary>Each segment moved by offsetDist to its left (a bulge keeps its value); straight joints are mitred.</summary>
+        ''' <summary>Each segment moved by offsetDist to its left (a bulge keeps its value); straight joints are mitred.
+        ''' A polyline of no length has no direction to offset from.</summary>
         Public Function GetOffsetCurves(offsetDist As Double) As DBObjectCollection
+            If Length = 0 Then Throw New InvalidOperationException("eDegenerateGeometry")
             Dim res As New Polyline With {.Closed = isClosed, .Layer = Layer}
             For j = 0 To Verts.Count - 1
                 Dim segIn = If(j > 0, j - 1, If(isClosed, Segments - 1, -1)), segOut = If(j < Segments, j, -1)
