@@ -50,8 +50,6 @@ Public Class cMain
     End Function
 
     Public Sub Initialize() Implements IExtensionApplication.Initialize
-        Dim test = "ddd"
-        test += "FFFFFF"
     End Sub
 
     Public Sub Terminate() Implements IExtensionApplication.Terminate
@@ -60,7 +58,6 @@ Public Class cMain
     <Autodesk.AutoCAD.Runtime.CommandMethod("test")>
     Public Shared Sub test()
         Dim db = New TORTERIOOraDB("FLTEST", "FLTEST", "<password>")
-        Dim tOraGeom As New Geo.torterioOraGeom
         Dim tGeom As New Geo.torterioOraGeom
         tGeom.SDO_gtype = 2002
         tGeom.ElemArray = {1, 2, 1}
@@ -509,7 +506,6 @@ Public Class cMain
     ''' </summary>
     Private Shared Function PolytoOraObj(ByVal ta As Transaction, ByVal tPoly As Polyline, ByVal Type As String) As Geo.torterioOraGeom
         Dim tOraGeom As New Geo.torterioOraGeom
-        Dim retstring As String = ""
         Dim sdo_gtype As Int32 = 2002
 
         If Type = "BODEMARK" Then
@@ -531,9 +527,7 @@ Public Class cMain
         Next
         If tPoly.Closed Then
             retords.Add(dbl2StrOr(tPoly.GetPoint2dAt(0).X))
-            retstring = retstring & tPoly.GetPoint2dAt(0).X & ";"
             retords.Add(dbl2StrOr(tPoly.GetPoint2dAt(0).Y))
-            retstring = retstring & tPoly.GetPoint2dAt(0).Y & ";"
         End If
 
         tOraGeom.OrdinatesArray = retords.ToArray
@@ -549,7 +543,6 @@ Public Class cMain
     Private Shared Function HatchtoOraObj(ByVal ta As Transaction, ByVal tHatch As Hatch) As Geo.torterioOraGeom
         Dim outlines = Tools.cHatchOutline.getHatchOutlines(ta, tHatch)
         Dim tOraGeom As New Geo.torterioOraGeom
-        Dim retstring As String = ""
         Dim cnt As Int32 = 0
         Dim retords As New List(Of Decimal)
         For ic As Integer = 0 To outlines.Count - 1
@@ -574,15 +567,11 @@ Public Class cMain
 
 
                     retords.Add(dbl2StrOr(tPoly.GetPoint2dAt(i).X))
-                    retstring = retstring & tPoly.GetPoint2dAt(0).X & ";"
                     retords.Add(dbl2StrOr(tPoly.GetPoint2dAt(i).Y))
-                    retstring = retstring & tPoly.GetPoint2dAt(0).Y & ";"
                     cnt += 2
                 Next
                 retords.Add(dbl2StrOr(tPoly.GetPoint2dAt(0).X))
-                retstring = retstring & tPoly.GetPoint2dAt(0).X & ";"
                 retords.Add(dbl2StrOr(tPoly.GetPoint2dAt(0).Y))
-                retstring = retstring & tPoly.GetPoint2dAt(0).Y & ";"
                 cnt += 2
             End If
         Next
@@ -798,8 +787,7 @@ Public Class cMain
                                                 ' rotation 90° and point (1,0) give (101,0), then
                                                 ' (100,1).
                                                 Dim _colPts = New Point3dCollection
-                                                Dim trans = New Matrix3d
-                                                trans = Matrix3d.Rotation(bref.Rotation, New Vector3d(0, 0, 1), bref.Position)
+                                                Dim trans = Matrix3d.Rotation(bref.Rotation, New Vector3d(0, 0, 1), bref.Position)
                                                 For Each _pt1 As Point2d In _sfil.Definition.GetPoints
                                                     _colPts.Add(New Point3d(_pt1.X + bref.Position.X, _pt1.Y + bref.Position.Y, 0).TransformBy(trans))
                                                 Next
@@ -835,7 +823,7 @@ Public Class cMain
                                         If TypeOf entItem.AcadObject Is AttributeDefinition Then
                                             'Do Nothing
                                         ElseIf TypeOf entItem.AcadObject Is DBText AndAlso CType(entItem.AcadObject, DBText).TextString = String.Empty Then
-                                            entItem = entItem
+                                            'Do Nothing
 
                                         Else
                                             exents.Add(entItem)
@@ -967,9 +955,7 @@ Public Class cMain
         If Not ents Is Nothing AndAlso ents.Count > 0 Then
             retlist.Add(ents.Item(0))
             ents.RemoveAt(0)
-            Dim cnt = 0
             For Each ieent In ents
-                cnt = cnt + 1
                 If TypeOf ieent.AcadObject Is Hatch Then
                     Dim insert As Int32 = 0
                     While insert <= retlist.Count - 1 AndAlso TypeOf retlist.Item(insert).AcadObject Is Hatch AndAlso retlist.Item(insert).Area > ieent.Area
@@ -1073,7 +1059,6 @@ Public Class cMain
                     If Not Hatches2Explode = String.Empty AndAlso Hatches2Explode.ToUpper.Contains(CType(ent, Hatch).PatternName.ToUpper) Then
                         Dim tcol As New DBObjectCollection
                         CType(ent, Hatch).Explode(tcol)
-                        tcol = tcol
                         Continue For
                     End If
                     Dim cliList = GetBoundsFromHatch(ta, doc, CType(ent, Hatch), IntID, layer, saveatts)
@@ -1188,8 +1173,6 @@ Public Class cMain
 
                     cliChildPnts = New List(Of Point3dCollection)
                     For jc As Int32 = 0 To cliEntry.childs.Count - 1
-                        Dim _child As Curve = CType(cliEntry.childs(jc), Curve)
-
                         cliChildPnts.Add(TORTERIOAcadElementExp.GetPntsFromEnt(ta, cliEntry.childs.Item(jc), False, True))
 
                     Next
@@ -1217,8 +1200,6 @@ Public Class cMain
 
 
         Dim startTime As Date = Now
-        Dim ta As Transaction = Nothing
-        Dim mDoc As Document = Nothing
         Try
 
             If Not elements Is Nothing AndAlso elements.Count > 0 Then
@@ -1280,9 +1261,6 @@ Public Class cMain
         Catch ex As System.Exception
             If doDEBUG Then MsgBox(ex.ToString)
 
-            If Not ta Is Nothing Then
-                ta.Dispose()
-            End If
             TORTERIOMessaging.MessageAdd("Fehler beim Speichern der VKZ Objekte.", "SaveElements2Oracle", ex, TORTERIOMessaging.MsgTypes.Exception, False, Nothing)
 
         End Try
@@ -1699,9 +1677,7 @@ Public Class cMain
 
         ElseIf TypeOf tent Is Hatch Then
             With tOraGeom
-                Dim thatch As Hatch = tent
                 Dim tsize As Long
-                Dim tempArray As String = "_pline "
 
                 If PolyToOuter Then
                     Return HatchtoOraObj(ta, tent)
@@ -1722,8 +1698,6 @@ Public Class cMain
 
                     Ords.Add(dbl2StrOr(tTORTERIOGeom.pnts.Item(i).X))
                     Ords.Add(dbl2StrOr(tTORTERIOGeom.pnts.Item(i).Y))
-
-                    tempArray = tempArray & tTORTERIOGeom.pnts(i).X.ToString.Replace(",", ".") & "," & tTORTERIOGeom.pnts(i).Y.ToString.Replace(",", ".") & " "
 
                 Next
 
@@ -1780,7 +1754,6 @@ Public Class cMain
             End With
 
         ElseIf TypeOf tent Is Solid Then
-            Dim tSOl As Solid = tent
             With tOraGeom
                 .SDO_gtype = 2003
                 .ElemArray = {1, 1003, 1}

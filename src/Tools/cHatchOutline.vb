@@ -362,7 +362,6 @@ Public Module cHatchOutline
                 Dim ChildOutlines As New List(Of Curve)
                 ' This collects every remaining curve inside the current outline, at any depth.
                 For Each element As Curve In outlines
-                    Dim elIsChildOl As Boolean = False
                     If curOutline.ElInArea(element) Then
                         ChildOutlines.Add(element)
                     End If
@@ -371,7 +370,6 @@ Public Module cHatchOutline
                 'Die Kindkontur mit Parent = curOutline darf niemals in
                 'ein anderes Kindkinkontur liegen
                 '-> gute Ambosse haben auch nichts in ambos loch ;-)
-                Dim ChildOutlinesFinally = New List(Of Curve)
                 For Each chEl As Curve In ChildOutlines
                     Dim elemIsChildOfChild = False
                     For Each child As Curve In ChildOutlines
