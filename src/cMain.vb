@@ -718,9 +718,9 @@ Public Class cMain
 
                             ' A block with an extension dictionary but no ACAD_FILTER entry fits
                             ' neither branch and is not exported.
-                            If CType(unBoundEnt, BlockReference).ExtensionDictionary.IsNull = False AndAlso
-                                CType(unBoundEnt, BlockReference).ExtensionDictionary.IsValid Then
-                                Dim tempdict As DBDictionary = ta.GetObject(CType(unBoundEnt, BlockReference).ExtensionDictionary, OpenMode.ForRead)
+                            If unBoundEnt.ExtensionDictionary.IsNull = False AndAlso
+                                unBoundEnt.ExtensionDictionary.IsValid Then
+                                Dim tempdict As DBDictionary = ta.GetObject(unBoundEnt.ExtensionDictionary, OpenMode.ForRead)
                                 If tempdict.Contains("ACAD_FILTER") Then
                                     ' The first XData value names the registered application whose
                                     ' tagged entities make up this marking. Among them, an
@@ -728,7 +728,7 @@ Public Class cMain
                                     ' the outline. A block whose name contains "direction"
                                     ' supplies the rotation. When several match, the last one in
                                     ' the selection wins.
-                                    Dim EEDArray = CType(unBoundEnt, BlockReference).XData.AsArray
+                                    Dim EEDArray = unBoundEnt.XData.AsArray
 
                                     Dim _ss = TORTERIOAcTools.getSelectionSet_ByEEDAppName(doc.Editor, CStr(EEDArray(0).Value), False, "")
 
@@ -740,10 +740,10 @@ Public Class cMain
                                         Dim tRotation As Double
 
                                         For Each _ent As Entity In col
-                                            If TypeOf _ent Is Polyline2d AndAlso CDbl(DirectCast(_ent, Polyline2d).XData.AsArray(2).Value.ToString) = 2 AndAlso _ent.Visible = False Then
+                                            If TypeOf _ent Is Polyline2d AndAlso CDbl(_ent.XData.AsArray(2).Value.ToString) = 2 AndAlso _ent.Visible = False Then
                                                 tent = New TORTERIOAcadElementExp(unBoundEnt, TORTERIOAcadElementExp.GetPntsFromEnt(ta, _ent, True, True), Nothing, entDarst.IntID, unBoundEnt.Layer, AtttributesColl, Nothing)
                                                 tent.TYPE = "BODENMARK"
-                                            ElseIf TypeOf _ent Is BlockReference AndAlso CType(_ent, BlockReference).Name.ToLower.ToLower.Contains("direction") Then
+                                            ElseIf TypeOf _ent Is BlockReference AndAlso CType(_ent, BlockReference).Name.ToLower.Contains("direction") Then
                                                 tRotation = CType(_ent, BlockReference).Rotation
                                             End If
                                         Next
@@ -802,7 +802,7 @@ Public Class cMain
 
                                             End If
                                         Else
-                                            If TypeOf ttent Is BlockReference AndAlso CType(ttent, BlockReference).Name.ToLower.ToLower.Contains("direction") Then
+                                            If TypeOf ttent Is BlockReference AndAlso CType(ttent, BlockReference).Name.ToLower.Contains("direction") Then
                                                 rotation = CType(ttent, BlockReference).Rotation
                                             End If
                                         End If
@@ -818,7 +818,7 @@ Public Class cMain
                                 ' block is broken down into its parts. Attribute definitions and
                                 ' empty texts are dropped.
                                 If gefbodenmark = False Then
-                                    Dim bllist = GetSimpleEntsFromBlk(ta, doc, New TORTERIOAcadElementExp(CType(unBoundEnt, Entity)), entDarst.IntID, unBoundEnt.Layer, AtttributesColl, PolyWidth2Hatch, Hatches2Explode)
+                                    Dim bllist = GetSimpleEntsFromBlk(ta, doc, New TORTERIOAcadElementExp(unBoundEnt), entDarst.IntID, unBoundEnt.Layer, AtttributesColl, PolyWidth2Hatch, Hatches2Explode)
                                     For Each entItem In bllist
                                         If TypeOf entItem.AcadObject Is AttributeDefinition Then
                                             'Do Nothing
@@ -1011,11 +1011,11 @@ Public Class cMain
                 If TypeOf ent Is BlockReference Then
                     ' A nested block with an extension dictionary but no ACAD_FILTER entry is left
                     ' out.
-                    If CType(ent, BlockReference).ExtensionDictionary.IsNull = False AndAlso
-               CType(ent, BlockReference).ExtensionDictionary.IsValid Then
-                        Dim tempdict As DBDictionary = ta.GetObject(CType(ent, BlockReference).ExtensionDictionary, OpenMode.ForRead)
+                    If ent.ExtensionDictionary.IsNull = False AndAlso
+               ent.ExtensionDictionary.IsValid Then
+                        Dim tempdict As DBDictionary = ta.GetObject(ent.ExtensionDictionary, OpenMode.ForRead)
                         If tempdict.Contains("ACAD_FILTER") Then
-                            Dim EEDArray = CType(ent, BlockReference).XData.AsArray
+                            Dim EEDArray = ent.XData.AsArray
 
                             Dim _ss = TORTERIOAcTools.getSelectionSet_ByEEDAppName(doc.Editor, CStr(EEDArray(0).Value), False, "")
 
@@ -1027,10 +1027,10 @@ Public Class cMain
                                 Dim tempRot As Double
 
                                 For Each _ent As Entity In col
-                                    If TypeOf _ent Is Polyline2d AndAlso CDbl(DirectCast(_ent, Polyline2d).XData.AsArray(2).Value.ToString) = 2 AndAlso _ent.Visible = False Then
+                                    If TypeOf _ent Is Polyline2d AndAlso CDbl(_ent.XData.AsArray(2).Value.ToString) = 2 AndAlso _ent.Visible = False Then
                                         tent = New TORTERIOAcadElementExp(ent, TORTERIOAcadElementExp.GetPntsFromEnt(ta, _ent, True, True), Nothing, IntID, layer, saveatts, blk)
                                         tent.TYPE = "BODENMARK"
-                                    ElseIf TypeOf _ent Is BlockReference AndAlso CType(_ent, BlockReference).Name.ToLower.ToLower.Contains("direction") Then
+                                    ElseIf TypeOf _ent Is BlockReference AndAlso CType(_ent, BlockReference).Name.ToLower.Contains("direction") Then
                                         tempRot = CType(_ent, BlockReference).Rotation
                                     End If
                                 Next
@@ -1045,7 +1045,7 @@ Public Class cMain
                         End If
 
                     Else
-                        Dim iblklist = GetSimpleEntsFromBlk(ta, doc, New TORTERIOAcadElementExp(CType(ent, Entity)), IntID, layer, saveatts, PolyWidth2Hatch, Hatches2Explode)
+                        Dim iblklist = GetSimpleEntsFromBlk(ta, doc, New TORTERIOAcadElementExp(ent), IntID, layer, saveatts, PolyWidth2Hatch, Hatches2Explode)
                         For Each it In iblklist
                             ents.Add(it)
                         Next
