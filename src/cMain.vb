@@ -636,7 +636,7 @@ Public Class cMain
 
     ''' <summary>
     ''' Only ByLayer is resolved; ByBlock and default lineweights are returned unchanged. On failure
-    ''' the result is -3, the value of LineWeight.ByLineWeightDefault.
+    ''' the result is LineWeight.ByLineWeightDefault.
     ''' </summary>
     Public Shared Function GetDispLinewidthFromEnt(ByVal ta As Transaction, ByVal ent As Entity) As LineWeight
         Try
@@ -650,7 +650,7 @@ Public Class cMain
             End If
         Catch ex As System.Exception
             TORTERIOMessaging.MessageAdd("Feher beim bestimmten der Liniestäre des Elements: " & ent.Handle.ToString & " (" & ent.ToString & ")", "cMain-->GetDispLineWidthFromEnt", ex, TORTERIOMessaging.MsgTypes.Exception, False, Nothing)
-            Return -3
+            Return LineWeight.ByLineWeightDefault
         End Try
     End Function
 
