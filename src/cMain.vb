@@ -405,16 +405,16 @@ Public Class cMain
                 If mmath.GetDist2d(poly.GetPoint2dAt(0), poly.GetPoint2dAt(poly.NumberOfVertices - 1)) < Tolerance Then IsOnePline = True
             End If
             Dim offsetDwgPos As DBObjectCollection
-            Dim offsetDrwNeg As DBObjectCollection
+            Dim offsetDwgNeg As DBObjectCollection
 
             ' For a ring, both offset curves become loops: the first outermost, the second nested.
             ' With Normal style, only the band between them is filled.
             If IsOnePline Then
                 offsetDwgPos = TORTERIOAcPLine.PolyOffset(acaddoc, poly, lnWidth, IsOnePline)
-                offsetDrwNeg = TORTERIOAcPLine.PolyOffset(acaddoc, poly, -lnWidth, IsOnePline)
+                offsetDwgNeg = TORTERIOAcPLine.PolyOffset(acaddoc, poly, -lnWidth, IsOnePline)
             Else
                 offsetDwgPos = TORTERIOAcPLine.PolyOffset(acaddoc, poly, lnWidth, IsOnePline)
-                offsetDrwNeg = TORTERIOAcPLine.PolyOffset(acaddoc, poly, -lnWidth, IsOnePline)
+                offsetDwgNeg = TORTERIOAcPLine.PolyOffset(acaddoc, poly, -lnWidth, IsOnePline)
                 ' For an open line, the two offsets are joined into one closed outline: forward
                 ' along the positive offset, then backward along the negative one. A straight line
                 ' from (0,0) to (10,0) with width 2 gives a four-point rectangle of height 2. Only
@@ -423,7 +423,7 @@ Public Class cMain
                 Dim poly1 As Polyline
                 Dim poly2 As Polyline
                 poly1 = offsetDwgPos.Item(0)
-                poly2 = offsetDrwNeg.Item(0)
+                poly2 = offsetDwgNeg.Item(0)
                 For nr As Integer = 0 To poly1.NumberOfVertices - 1
                     newPoly.AddVertexAt(nr, poly1.GetPoint2dAt(nr), 0, 0, 0)
                 Next
@@ -433,7 +433,7 @@ Public Class cMain
                 newPoly.Closed = True
                 offsetDwgPos = New DBObjectCollection
                 offsetDwgPos.Add(newPoly)
-                offsetDrwNeg = Nothing
+                offsetDwgNeg = Nothing
 
 
             End If
@@ -456,8 +456,8 @@ Public Class cMain
                     _idColl.Add(_ent.ObjectId)
                 Next
                 newHatch.AppendLoop(HatchLoopTypes.Outermost, _idColl)
-                If Not offsetDrwNeg Is Nothing AndAlso offsetDrwNeg.Count > 0 Then
-                    For Each _ent As DBObject In offsetDrwNeg
+                If Not offsetDwgNeg Is Nothing AndAlso offsetDwgNeg.Count > 0 Then
+                    For Each _ent As DBObject In offsetDwgNeg
                         _modelSpace.AppendEntity(_ent)
                         ta.AddNewlyCreatedDBObject(_ent, True)
                         _ncIdColl.Add(_ent.ObjectId)
@@ -688,12 +688,12 @@ Public Class cMain
                 cntDarst = cntDarst + 1
                 Debug.Print("Darst: " & cntDarst)
                 ' Attribute der Darstellungsent übernehmen
-                Dim AtttributesColl = New Specialized.NameValueCollection
+                Dim AttributesColl = New Specialized.NameValueCollection
                 ' Every requested name is added even when the element lacks that attribute. The
                 ' value is then Nothing.
                 If Not Atts2Save Is Nothing AndAlso Atts2Save.Length > 0 AndAlso Not entDarst.Atts Is Nothing Then
                     For Each attName In Atts2Save
-                        AtttributesColl.Add(attName, entDarst.Atts.Item(attName))
+                        AttributesColl.Add(attName, entDarst.Atts.Item(attName))
                     Next
                 End If
 
@@ -741,7 +741,7 @@ Public Class cMain
 
                                         For Each _ent As Entity In col
                                             If TypeOf _ent Is Polyline2d AndAlso CDbl(_ent.XData.AsArray(2).Value.ToString) = 2 AndAlso _ent.Visible = False Then
-                                                tent = New TORTERIOAcadElementExp(unBoundEnt, TORTERIOAcadElementExp.GetPntsFromEnt(ta, _ent, True, True), Nothing, entDarst.IntID, unBoundEnt.Layer, AtttributesColl, Nothing)
+                                                tent = New TORTERIOAcadElementExp(unBoundEnt, TORTERIOAcadElementExp.GetPntsFromEnt(ta, _ent, True, True), Nothing, entDarst.IntID, unBoundEnt.Layer, AttributesColl, Nothing)
                                                 tent.TYPE = "BODENMARK"
                                             ElseIf TypeOf _ent Is BlockReference AndAlso CType(_ent, BlockReference).Name.ToLower.Contains("direction") Then
                                                 tRotation = CType(_ent, BlockReference).Rotation
@@ -797,7 +797,7 @@ Public Class cMain
                                                 ' when its ends are more than 0.01 apart.
                                                 If _dist > 0.01 Then _colPts.Add(New Point3d(_colPts(0).X, _colPts(0).Y, 0))
 
-                                                texpEnt = New TORTERIOAcadElementExp(unBoundEnt, _colPts, Nothing, entDarst.IntID, unBoundEnt.Layer, AtttributesColl, Nothing)
+                                                texpEnt = New TORTERIOAcadElementExp(unBoundEnt, _colPts, Nothing, entDarst.IntID, unBoundEnt.Layer, AttributesColl, Nothing)
                                                 texpEnt.TYPE = "BODENMARK"
 
                                             End If
@@ -818,7 +818,7 @@ Public Class cMain
                                 ' block is broken down into its parts. Attribute definitions and
                                 ' empty texts are dropped.
                                 If gefbodenmark = False Then
-                                    Dim bllist = GetSimpleEntsFromBlk(ta, doc, New TORTERIOAcadElementExp(unBoundEnt), entDarst.IntID, unBoundEnt.Layer, AtttributesColl, PolyWidth2Hatch, Hatches2Explode)
+                                    Dim bllist = GetSimpleEntsFromBlk(ta, doc, New TORTERIOAcadElementExp(unBoundEnt), entDarst.IntID, unBoundEnt.Layer, AttributesColl, PolyWidth2Hatch, Hatches2Explode)
                                     For Each entItem In bllist
                                         If TypeOf entItem.AcadObject Is AttributeDefinition Then
                                             'Do Nothing
@@ -845,13 +845,13 @@ Public Class cMain
                                 CType(unBoundEnt, Hatch).Explode(tcol)
                                 For Each et As Entity In tcol
                                     Dim _pnts = TORTERIOAcadElementExp.GetPntsFromEnt(ta, unBoundEnt, False, False)
-                                    Dim newisent = New TORTERIOAcadElementExp(et, _pnts, Nothing, entDarst.IntID, unBoundEnt.Layer, AtttributesColl, Nothing)
+                                    Dim newisent = New TORTERIOAcadElementExp(et, _pnts, Nothing, entDarst.IntID, unBoundEnt.Layer, AttributesColl, Nothing)
                                     newisent.acadType = "HATCHEXP"
                                     exents.Add(newisent)
                                 Next
                                 Continue For
                             End If
-                            Dim cliList = GetBoundsFromHatch(ta, doc, CType(unBoundEnt, Hatch), entDarst.IntID, unBoundEnt.Layer, AtttributesColl)
+                            Dim cliList = GetBoundsFromHatch(ta, doc, CType(unBoundEnt, Hatch), entDarst.IntID, unBoundEnt.Layer, AttributesColl)
                             For Each entcl In cliList
                                 ' Outlines with three points or fewer are dropped.
                                 If entcl.pnts.Count > 3 Then exents.Add(entcl)
@@ -868,7 +868,7 @@ Public Class cMain
                                 _modelSpace.AppendEntity(tHatch)
 
                                 ta.AddNewlyCreatedDBObject(tHatch, True)
-                                Dim cliList = GetBoundsFromHatch(ta, doc, tHatch, entDarst.IntID, unBoundEnt.Layer, AtttributesColl)
+                                Dim cliList = GetBoundsFromHatch(ta, doc, tHatch, entDarst.IntID, unBoundEnt.Layer, AttributesColl)
                                 If doDEBUG Then MsgBox("POLYWIDTH :" & cliList.Count)
 
                                 For Each entcl In cliList
@@ -886,7 +886,7 @@ Public Class cMain
                             End If
                             Dim tempPnts = TORTERIOAcadElementExp.GetPntsFromEnt(ta, unBoundEnt, False, False)
                             If Not tempPnts Is Nothing AndAlso tempPnts.Count > 0 Then
-                                Dim newent = New TORTERIOAcadElementExp(unBoundEnt, tempPnts, Nothing, entDarst.IntID, unBoundEnt.Layer, AtttributesColl, Nothing)
+                                Dim newent = New TORTERIOAcadElementExp(unBoundEnt, tempPnts, Nothing, entDarst.IntID, unBoundEnt.Layer, AttributesColl, Nothing)
                                 newent.acadType = "POLYWIDTH"
                                 exents.Add(newent)
                             End If
@@ -900,7 +900,7 @@ Public Class cMain
 
                                     _modelSpace.AppendEntity(tHatch)
                                     ta.AddNewlyCreatedDBObject(tHatch, True)
-                                    Dim cliList = GetBoundsFromHatch(ta, doc, tHatch, entDarst.IntID, unBoundEnt.Layer, AtttributesColl)
+                                    Dim cliList = GetBoundsFromHatch(ta, doc, tHatch, entDarst.IntID, unBoundEnt.Layer, AttributesColl)
                                     If doDEBUG Then MsgBox("POLYWIDTH :" & cliList.Count)
 
                                     For Each entcl In cliList
@@ -916,7 +916,7 @@ Public Class cMain
                             Dim tempPnts = TORTERIOAcadElementExp.GetPntsFromEnt(ta, unBoundEnt, False, False)
 
                             If Not tempPnts Is Nothing AndAlso tempPnts.Count > 0 Then
-                                Dim newent = New TORTERIOAcadElementExp(unBoundEnt, tempPnts, Nothing, entDarst.IntID, unBoundEnt.Layer, AtttributesColl, Nothing)
+                                Dim newent = New TORTERIOAcadElementExp(unBoundEnt, tempPnts, Nothing, entDarst.IntID, unBoundEnt.Layer, AttributesColl, Nothing)
                                 newent.acadType = "POLYWIDTH"
                                 exents.Add(newent)
 
@@ -927,7 +927,7 @@ Public Class cMain
                             Continue For
                         Else
                             Dim tempPnts = TORTERIOAcadElementExp.GetPntsFromEnt(ta, unBoundEnt, False, False)
-                            If Not tempPnts Is Nothing AndAlso tempPnts.Count > 0 Then exents.Add(New TORTERIOAcadElementExp(unBoundEnt, tempPnts, Nothing, entDarst.IntID, unBoundEnt.Layer, AtttributesColl, Nothing))
+                            If Not tempPnts Is Nothing AndAlso tempPnts.Count > 0 Then exents.Add(New TORTERIOAcadElementExp(unBoundEnt, tempPnts, Nothing, entDarst.IntID, unBoundEnt.Layer, AttributesColl, Nothing))
 
 
                         End If
@@ -1131,10 +1131,10 @@ Public Class cMain
                         ents.Add(newent)
                     End If
                 Else
-                    Dim tntsr = TORTERIOAcadElementExp.GetPntsFromEnt(ta, ent, False, False)
+                    Dim tempPnts = TORTERIOAcadElementExp.GetPntsFromEnt(ta, ent, False, False)
                     ' Plain parts take the layer of the block reference, while the wide polyline
                     ' rows above keep their own layer.
-                    If tntsr.Count > 0 Then ents.Add(New TORTERIOAcadElementExp(ent, tntsr, Nothing, IntID, blk.layer, saveatts, blk))
+                    If tempPnts.Count > 0 Then ents.Add(New TORTERIOAcadElementExp(ent, tempPnts, Nothing, IntID, blk.layer, saveatts, blk))
 
                 End If
             End If
@@ -1433,7 +1433,7 @@ Public Class cMain
                 insertVALUES = insertVALUES & ")"
                 Dim strFin = insertCmd & " " & insertVALUES
                 ' IDs are assigned consecutively as this value plus the list index.
-                Dim _MaxId = GetNextFreeID()
+                Dim _NextId = GetNextFreeID()
 
                 For tc As Integer = 0 To geoms.Count - 1
                     TOT_GraphelCnt = TOT_GraphelCnt + 1
@@ -1451,14 +1451,14 @@ Public Class cMain
                     Dim DrawOrder As Int32 = 0
                     Dim Linetype As String
                     Dim prnt As String = ""
-                    Dim GeomTPYE = ""
+                    Dim GeomType = ""
                     If Not geoms.Item(tc).TYPE = String.Empty Then
-                        GeomTPYE = geoms.Item(tc).TYPE
+                        GeomType = geoms.Item(tc).TYPE
                     Else
 
                         ' Without an explicit TYPE, the type name is stored without its namespace:
                         ' "Autodesk.AutoCAD.DatabaseServices.Polyline" becomes "Polyline".
-                        GeomTPYE = geoms.Item(tc).acadType.ToString.Replace("Autodesk.AutoCAD.DatabaseServices.", "")
+                        GeomType = geoms.Item(tc).acadType.ToString.Replace("Autodesk.AutoCAD.DatabaseServices.", "")
                     End If
                     Dim Color = GetDispColorFromEnt(ta, geoms.Item(tc))
                     Dim Linewidth As LineWeight = GetDispLinewidthFromEnt(ta, tent)
@@ -1501,9 +1501,9 @@ Public Class cMain
                     If Not _geom Is Nothing Then
 
 
-                        _geomParams.Add(New torterioOraDB.TORTERIOParameter("PARAM_ID", _MaxId + tc))
+                        _geomParams.Add(New torterioOraDB.TORTERIOParameter("PARAM_ID", _NextId + tc))
                         _geomParams.Add(New torterioOraDB.TORTERIOParameter("PARAM_GEOM", _geom))
-                        _geomParams.Add(New torterioOraDB.TORTERIOParameter("PARAM_ACADTYPE", GeomTPYE))
+                        _geomParams.Add(New torterioOraDB.TORTERIOParameter("PARAM_ACADTYPE", GeomType))
                         ' A channel value of 255 is stored as 254, so stored values range from 0
                         ' to 254: (255, 0, 128) becomes (254, 0, 128).
                         _geomParams.Add(New torterioOraDB.TORTERIOParameter("PARAM_COLOR_R", If(Color.ColorValue.R = 255, 254, Color.ColorValue.R)))
@@ -1768,11 +1768,11 @@ Public Class cMain
             End With
 
         ElseIf TypeOf tent Is Curve Then
-            Dim tPoly = CType(tent, Curve)
+            Dim tCurve = CType(tent, Curve)
             With tOraGeom
                 ' Curves are always stored as line strings, closed or not; a closed curve is
                 ' closed only through its points.
-                If tPoly.Closed AndAlso tTORTERIOGeom.pnts.Count > 2 Then
+                If tCurve.Closed AndAlso tTORTERIOGeom.pnts.Count > 2 Then
                     .SDO_gtype = 2002
                     .ElemArray = {1, 2, 1}
                 Else
@@ -1802,14 +1802,14 @@ Public Class cMain
             End With
         ElseIf TypeOf tent Is DBPoint Then
 
-            Dim tText As DBPoint = tent
+            Dim tPnt As DBPoint = tent
 
             With tOraGeom
                 .SDO_gtype = 2001
                 .ElemArray = {1, 1, 1}
 
-                Ords.Add(dbl2StrOr(tText.Position.X))
-                Ords.Add(dbl2StrOr(tText.Position.Y))
+                Ords.Add(dbl2StrOr(tPnt.Position.X))
+                Ords.Add(dbl2StrOr(tPnt.Position.Y))
 
             End With
         ElseIf TypeOf tent Is AttributeReference Then
@@ -1834,17 +1834,17 @@ Public Class cMain
 
                 Ords.Add(65536)
 
-                Dim tASCTexxtcoll = tText.TextString.ToCharArray
-                Ords.Add(tASCTexxtcoll.Length)
+                Dim tTextChars = tText.TextString.ToCharArray
+                Ords.Add(tTextChars.Length)
 
                 ' Up to four character codes go into one value, the first in the lowest byte: "AB"
                 ' gives 65 + 66 × 256 = 16961.
-                For iA As Integer = 0 To tASCTexxtcoll.Length - 1 Step 4
-                    Dim totA As String = Asc(tASCTexxtcoll(iA))
+                For iA As Integer = 0 To tTextChars.Length - 1 Step 4
+                    Dim totA As String = Asc(tTextChars(iA))
 
-                    If tASCTexxtcoll.Length > iA + 1 Then totA = CLng(totA) + Asc(tASCTexxtcoll(iA + 1)) * 256L
-                    If tASCTexxtcoll.Length > iA + 2 Then totA = CLng(totA) + Asc(tASCTexxtcoll(iA + 2)) * 256L * 256L
-                    If tASCTexxtcoll.Length > iA + 3 Then totA = CLng(totA) + Asc(tASCTexxtcoll(iA + 3)) * 256L * 256L * 256L
+                    If tTextChars.Length > iA + 1 Then totA = CLng(totA) + Asc(tTextChars(iA + 1)) * 256L
+                    If tTextChars.Length > iA + 2 Then totA = CLng(totA) + Asc(tTextChars(iA + 2)) * 256L * 256L
+                    If tTextChars.Length > iA + 3 Then totA = CLng(totA) + Asc(tTextChars(iA + 3)) * 256L * 256L * 256L
 
                     Ords.Add(totA)
 
